@@ -1,0 +1,6 @@
+''' <summary>
+''' Test window; every control is created in InitializeComponent.
+''' </summary>
+Public Class SimCabTest
+
+End Class
