@@ -99,9 +99,9 @@ Friend Module Control
                                                 Else : bFlash = False
                                                 End If
                                             End If
-                                            nFlags = CInt(bFlash) And 1
-                                            nState = nFlags And CLng(If(.AlwaysOn, True, bIsDusk))
                                         End If
+                                        nFlags = CInt(bFlash) And 1
+                                        nState = nFlags And CLng(If(.AlwaysOn, True, bIsDusk))
                                     End If
                                 Case 9   ' obstruction
                                     nFlags = 1

@@ -261,6 +261,15 @@ Public Class MainPanel
         End Try
     End Sub
 
+    Private Sub sc_OnRecvEvent(ByVal sender As SimConnect, ByVal data As SIMCONNECT_RECV_EVENT)
+        Select Case data.uEventID
+            Case Event_ID.Sim
+                bSimRunning = data.dwData = 1
+            Case Event_ID.PositionChanged
+                bPosnChanged = True
+        End Select
+    End Sub
+
     Private Sub sc_OnRecvSimobjectData(ByVal sender As SimConnect, ByVal data As SIMCONNECT_RECV_SIMOBJECT_DATA)
         Try
             Select Case data.dwRequestID
@@ -332,7 +341,7 @@ Public Class MainPanel
             End If
 
             If Not bDisconnect Then
-                Control.Process(iStep)
+                Control.ControlLights(iStep)
             End If
 
             If Not sc Is Nothing And bDisconnect And listRemove_ID.Count = 0 Then
@@ -457,6 +466,9 @@ Public Class MainPanel
         listGroundInfo.Clear()
         For iSO As Integer = 0 To listSimObjects.Count - 1
             listSimObjects(iSO).Active = False
+        Next
+        For iActive As Integer = listActive.Count - 1 To 0 Step -1
+            If listActive(iActive).ID > 0 Then RemoveSimObject(iActive)
         Next
         listActive.Clear()
 
@@ -646,7 +658,7 @@ Public Class MainPanel
 
         Dim st As SimObject = listSimObjects(iSO)
         st.Elev = st.Alt_F
-        If st.AGL Then st.Elev += st.Alt_F
+        If st.AGL Then st.Elev += listAirports(st.Index_AP).ARPElev
 
         listLaunched.Add(iSO)
     End Sub
