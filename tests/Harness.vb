@@ -11,6 +11,7 @@ Imports LockheedMartin.Prepar3D.SimConnect
 Friend Module Harness
     Private ReadOnly sOutput As String = AppDomain.CurrentDomain.BaseDirectory
     Private ReadOnly sStatePath As String = Path.Combine(Path.GetTempPath(), "aflt-tests-state.txt")
+    ' The folder the program reads: beside the running executable, under dotnet test the test host's.
     Private ReadOnly sXmlFolder As String = Path.Combine(Application.StartupPath, "XML")
     Friend ReadOnly SampleXml As String = File.ReadAllText(Path.Combine(sOutput, "XML", "Sample.xml"))
     Private ReadOnly swLog As New StringWriter
