@@ -182,6 +182,7 @@ Friend Module Control
         Dif_Lat = nEyepoint_Lat - simobject.Lat
         Dif_Lon = (nEyepoint_Lon - simobject.Lon) * nCos_Eyepoint_Lat   ' accounts for meridian convergence
         Dif_Alt = nEyepoint_Alt_F - simobject.Alt_F
+        If simobject.AGL Then Dif_Alt -= simobject.GroundElev
 
         Radius = Math.Sqrt(Dif_Lat * Dif_Lat + Dif_Lon * Dif_Lon) * 20890067.59995093   ' convert to feet
         If Radius = 0 Then Return 0

@@ -220,6 +220,7 @@ Public Class MainPanel
         ' The timer is created only once, so a later open does not add a second Elapsed handler.
         If tmr20ms Is Nothing Then
             tmr20ms = New System.Timers.Timer
+            tmr20ms.SynchronizingObject = Me
             AddHandler tmr20ms.Elapsed, New ElapsedEventHandler(AddressOf tmr20ms_Tick)
             tmr20ms.Interval = 20
             tmr20ms.AutoReset = True
@@ -475,7 +476,9 @@ Public Class MainPanel
         For iAP As Integer = 0 To listAirports.Count - 1
             listAirports(iAP).Active = False
             listAirports(iAP).PosnKnown = False
+            listAirports(iAP).DistAway = Double.MaxValue
         Next
+        listAirports_Active.Clear()
 
         ' This sends the first pending removal; the rest follow on ObjectRemoved events or later
         ' ticks.

@@ -69,15 +69,19 @@ Public Class ControlRuleTests
         Assert.Equal(0, row.LastValue)
     End Sub
 
-    ' 20890 ft from the light, 1095 ft is on a 3 degree slope.
+    ' 20890 ft from the light, 1095 ft above it is on a 3 degree slope. The light stands on the
+    ' ground, which is 500 ft high in the last case.
     <Theory>
-    <InlineData(2000, 1)>
-    <InlineData(1095, 2)>
-    <InlineData(500, 4)>
-    <InlineData(5000, 0)>
-    Public Sub Papi_ShowsAboveOnAndBelowTheSlopeAndNothingAboveItsSpread(nAlt_F As Double, nExpected As Long)
+    <InlineData(2000, 0, 1)>
+    <InlineData(1095, 0, 2)>
+    <InlineData(500, 0, 4)>
+    <InlineData(5000, 0, 0)>
+    <InlineData(1595, 500, 2)>
+    Public Sub Papi_ShowsAboveOnAndBelowTheSlopeAndNothingAboveItsSpread(nAlt_F As Double, nGround_F As Double, nExpected As Long)
         Dim row = Light(5, Sub(so)
                                so.GSType = "5"
+                               so.AGL = True
+                               so.GroundElev = nGround_F
                                so.Tan_GS_Hi = Math.Tan(3.5 * D2R)
                                so.Tan_GS_Lo = Math.Tan(2.5 * D2R)
                                so.Spread_V = Math.Tan(10 * D2R)

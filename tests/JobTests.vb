@@ -89,7 +89,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub Disconnect_RemovesEveryLightAndReconnectDeploysAgain()
-        UseXml(SampleXml)
+        UseXml(SampleXml, SampleXml.Replace("XSMP", "XFAR").Replace("at=""51.", "at=""52."))
         Dim form = Open()
         Deploy(form, 8)
         form.btnDisconnect.PerformClick()
@@ -99,7 +99,13 @@ Public Class JobTests
         Assert.True(form.btnReconnect.Enabled)
         form.btnReconnect.PerformClick()
         Assert.True(Pump(Function() listActive.Count = 8 AndAlso listActive.All(Function(a) a.ID > 0), form))
+        For i As Integer = 1 To 4
+            Pass(form)
+            Assert.True(Pump(Function() listActive.Count = 8 AndAlso listActive.All(Function(a) a.ID > 0 AndAlso listSimObjects(a.Index_SimObject).GroundElev <> -1000), form))
+        Next
         Assert.Equal(16, Logged("create").Length)
+        Assert.Equal(8, Logged("remove").Length)
+        Assert.Equal("Projects Deployed:" & vbCrLf & "     XSMP", form.lblProjects.Text)
     End Sub
 
     <Fact>
