@@ -106,9 +106,14 @@ Friend Module Harness
         Pass(form)
         Assert.True(Pump(Function() listAirports.Any(Function(ap) ap.ARPElev <> -1000)))
         Pass(form)
-        Assert.True(Pump(Function() listActive.Count = nLights AndAlso
-                             listActive.All(Function(a) a.ID > 0 AndAlso listSimObjects(a.Index_SimObject).GroundElev <> -1000), form))
+        Assert.True(Pump(Function() Standing(nLights), form))
     End Sub
+
+    ''' <summary>Whether exactly that many lights are created and stand at ground height.</summary>
+    Friend Function Standing(nLights As Integer) As Boolean
+        Return listActive.Count = nLights AndAlso
+               listActive.All(Function(a) a.ID > 0 AndAlso listSimObjects(a.Index_SimObject).GroundElev <> -1000)
+    End Function
 
     ''' <summary>The lines of the stand-in's log that start with the word given.</summary>
     Friend Function Logged(sAction As String) As String()

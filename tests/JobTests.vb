@@ -101,7 +101,7 @@ Public Class JobTests
         Assert.True(Pump(Function() listActive.Count = 8 AndAlso listActive.All(Function(a) a.ID > 0), form))
         For i As Integer = 1 To 4
             Pass(form)
-            Assert.True(Pump(Function() listActive.Count = 8 AndAlso listActive.All(Function(a) a.ID > 0 AndAlso listSimObjects(a.Index_SimObject).GroundElev <> -1000), form))
+            Assert.True(Pump(Function() Standing(8), form))
         Next
         Assert.Equal(16, Logged("create").Length)
         Assert.Equal(8, Logged("remove").Length)

@@ -133,7 +133,7 @@ Public Class SimConnect
 
     Private Shared ReadOnly miWndProc As MethodInfo = GetType(Control).GetMethod("WndProc", BindingFlags.Instance Or BindingFlags.NonPublic)
 
-    ' One lock guards everything below: the program calls in from its timer thread too.
+    ' One lock guards everything below: the state file is read again on a timer thread.
     Private ReadOnly gate As New Object
     Private ReadOnly sStatePath As String
     Private ReadOnly hWnd As IntPtr
