@@ -130,8 +130,8 @@ Friend Module Control
     Private Function SeparationPlanes(ByRef simobject As SimObject) As Boolean
 
         Dim Ang_Lon As Double, Ang_Facing As Double, Dist As Double
-        Dim Dif_Lat As Double = simobject.Lat - nEyepoint_Lat
-        Dim Dif_Lon2 As Double = (simobject.Lon - nEyepoint_Lon) * nCos_Eyepoint_Lat
+        Dim Dif_Lat As Double = nEyepoint_Lat - simobject.Lat
+        Dim Dif_Lon2 As Double = (nEyepoint_Lon - simobject.Lon) * nCos_Eyepoint_Lat
         Dim Dif_Alt As Double = nEyepoint_Alt_F - simobject.Alt_F
 
         ' For AGL objects Alt_F is above ground, so the ground elevation is added to the light's

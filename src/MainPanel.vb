@@ -407,8 +407,8 @@ Public Class MainPanel
 
         ' The value is formatted to two decimals to match the start of PCL_Tune. For example,
         ' 110.5 gives "110.50".
-        sFreq_NAV1 = St.Freq_NAV1.ToString("0.00")
-        sFreq_NAV2 = St.Freq_NAV2.ToString("0.00")
+        sFreq_NAV1 = St.Freq_NAV1.ToString("0.00", Globalization.CultureInfo.InvariantCulture)
+        sFreq_NAV2 = St.Freq_NAV2.ToString("0.00", Globalization.CultureInfo.InvariantCulture)
 
         temp = Convert.ToString(St.Freq_ADF1, 16)
         ' The first three hex digits go before the point and the next three after it. For example,
@@ -609,12 +609,13 @@ Public Class MainPanel
                         'remove sim objects still linked to inactive airports
                         If bPosnChanged Then
                             ' After a position change the whole list is swept. Otherwise up to 101
-                            ' entries are swept per pass, resuming where the last pass stopped.
+                            ' entries are swept per pass, resuming where the last pass stopped, or
+                            ' at the end when the list has since shrunk below that place.
                             ' Example: 250 entries are swept as 249–149, then 148–48, then 47–0.
                             iListActive = listActive.Count - 1
                             ii_Active = 0
                         Else
-                            If iListActive < 0 Then iListActive = listActive.Count - 1
+                            If iListActive < 0 OrElse iListActive >= listActive.Count Then iListActive = listActive.Count - 1
                             ii_Active = Math.Max(iListActive - 100, 0)
                         End If
 

@@ -34,13 +34,13 @@ Module XML
                 'Make sure the xml file contains some elements
                 If xmlDocument.ChildNodes.Count > 0 Then
                     'The topmost node should be AFLT
-                    If xmlDocument.FirstChild.Name.Equals("AFLT", StringComparison.OrdinalIgnoreCase) Then
+                    If xmlDocument.DocumentElement.Name.Equals("AFLT", StringComparison.OrdinalIgnoreCase) Then
 
                         '******************************************************
                         'Process the first node of the XML file - the Airport
                         '   node and all its child nodes and attributes
 
-                        xmlNode = xmlDocument.FirstChild.FirstChild
+                        xmlNode = xmlDocument.DocumentElement.FirstChild
                         ' j stays -1 when the first element under AFLT is not Airport or has no
                         ' ident. The airport and SimObject steps are then skipped, and the message
                         ' at 286 is shown.
@@ -66,15 +66,14 @@ Module XML
                                         objAirport = New Airport
                                         'Add airport into list
                                         objAirport.Name = xmla.Value
-                                        ' This marks where this airport's objects begin in
-                                        ' listSimObjects. An ident already listed keeps its first
-                                        ' Start.
-                                        objAirport.SimObjects_Start = listSimObjects.Count
                                         'Set the default DistAway to a very large number, to be calculated by dist from user's aircraft
                                         objAirport.DistAway = Double.MaxValue
                                         listAirports.Add(objAirport)
 
                                     End If
+                                    ' This marks where this file's objects for the airport begin
+                                    ' in listSimObjects, also for an ident already listed.
+                                    listAirports.Item(j).SimObjects_Start = listSimObjects.Count
                                 End If
                             Next
 
@@ -115,7 +114,7 @@ Module XML
 
                                 'Nodes can be one of the following:
                                 '   OperatingHours, PCL
-                                For Each xmlElement As System.Xml.XmlElement In xmlNode
+                                For Each xmlElement As System.Xml.XmlNode In xmlNode
 
                                     If xmlElement.Name.Equals("OperatingHours") Then
                                         'Add airport's operating hours to listAirports
@@ -205,14 +204,14 @@ Module XML
                                                 ' * 3.28083 = 98.42 ft, and "100F" stays 100. An
                                                 ' unparsable value gives 0.
                                                 If blnFeet = True Or xmla.Value.EndsWith("M", StringComparison.OrdinalIgnoreCase) Then xmla.Value = xmla.Value.Substring(0, xmla.Value.Length - 1)
-                                                Double.TryParse(xmla.Value, objSimObject.Alt_F)
+                                                Double.TryParse(xmla.Value, Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands, Globalization.CultureInfo.InvariantCulture, objSimObject.Alt_F)
                                                 If blnFeet = False Then objSimObject.Alt_F *= 3.28083
                                             ElseIf xmla.Name.Equals("AGL", StringComparison.OrdinalIgnoreCase) Then
                                                 ' Only "True", in any case, counts. Anything else,
                                                 ' including "1", gives False.
                                                 objSimObject.AGL = xmla.Value.Equals("True", StringComparison.OrdinalIgnoreCase)
                                             ElseIf xmla.Name.Equals("Hdg", StringComparison.OrdinalIgnoreCase) Then
-                                                Double.TryParse(xmla.Value, objSimObject.Hdg)
+                                                Double.TryParse(xmla.Value, Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands, Globalization.CultureInfo.InvariantCulture, objSimObject.Hdg)
                                                 ' A heading that fails to parse stays 0. Otherwise
                                                 ' it is converted from degrees to radians.
                                                 objSimObject.Hdg *= 0.017453292519943295
@@ -252,7 +251,7 @@ Module XML
                                                 For Each xmla As System.Xml.XmlAttribute In xn5.Attributes
 
                                                     If xmla.Name.Equals("Heading", StringComparison.OrdinalIgnoreCase) Then
-                                                        Double.TryParse(xmla.Value, objSimObject.Facing)
+                                                        Double.TryParse(xmla.Value, Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands, Globalization.CultureInfo.InvariantCulture, objSimObject.Facing)
                                                         objSimObject.Facing *= 0.017453292519943295
                                                         ' This maps headings above 180 degrees into the
                                                         ' negative half. 270 degrees becomes 4.712 rad, then
@@ -260,12 +259,12 @@ Module XML
                                                         If objSimObject.Facing > 3.141592653589793 Then objSimObject.Facing -= 6.283185307179586
 
                                                     ElseIf xmla.Name.Equals("Spread_H", StringComparison.OrdinalIgnoreCase) Then
-                                                        Double.TryParse(xmla.Value, objSimObject.Spread_H)
+                                                        Double.TryParse(xmla.Value, Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands, Globalization.CultureInfo.InvariantCulture, objSimObject.Spread_H)
                                                         ' Spread_H is stored in radians, like Facing.
                                                         objSimObject.Spread_H *= 0.017453292519943295
 
                                                     ElseIf xmla.Name.Equals("Spread_V", StringComparison.OrdinalIgnoreCase) Then
-                                                        Double.TryParse(xmla.Value, objSimObject.Spread_V)
+                                                        Double.TryParse(xmla.Value, Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands, Globalization.CultureInfo.InvariantCulture, objSimObject.Spread_V)
                                                         ' Spread_V goes in unconverted, like GlideSlope.
                                                         ' Angles of 90 or more skip Geography.Mytan and
                                                         ' become Double.MaxValue.
@@ -310,7 +309,7 @@ Module XML
                                                 For Each xmla As System.Xml.XmlAttribute In xn5.Attributes
 
                                                     If xmla.Name.Equals("Slope", StringComparison.OrdinalIgnoreCase) Then
-                                                        Double.TryParse(xmla.Value, objSimObject.GlideSlope)
+                                                        Double.TryParse(xmla.Value, Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands, Globalization.CultureInfo.InvariantCulture, objSimObject.GlideSlope)
                                                     ElseIf xmla.Name.Equals("Type", StringComparison.OrdinalIgnoreCase) Then
                                                         objSimObject.GSType = xmla.Value
                                                     End If

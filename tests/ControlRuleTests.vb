@@ -37,7 +37,7 @@ Public Class ControlRuleTests
     <Fact>
     Public Sub Threshold_ShowsItsFaceOnlyWithinTheHorizontalAndVerticalSpreadAtStep16()
         Dim row = Light(2, Sub(so)
-                               so.Facing = Math.PI / 2
+                               so.Facing = -Math.PI / 2
                                so.Spread_H = Math.PI / 2
                                so.Spread_V = Math.Tan(10 * D2R)
                            End Sub)
@@ -57,7 +57,7 @@ Public Class ControlRuleTests
     <Fact>
     Public Sub SequenceApproach_LightsWhenSeenAtStep40()
         Dim row = Light(3, Sub(so)
-                               so.Facing = Math.PI / 2
+                               so.Facing = -Math.PI / 2
                                so.Spread_H = Math.PI / 2
                            End Sub)
         Control.ControlLights(40)

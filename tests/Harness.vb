@@ -18,6 +18,7 @@ Friend Module Harness
     Private ReadOnly miTick As MethodInfo = GetType(MainPanel).GetMethod("tmr20ms_Tick", BindingFlags.NonPublic Or BindingFlags.Instance)
     Private ReadOnly fiTimer As FieldInfo = GetType(MainPanel).GetField("tmr20ms", BindingFlags.NonPublic Or BindingFlags.Instance)
     Private formOpen As MainPanel
+    Private tmrMessages As Windows.Forms.Timer
 
     Sub New()
         Console.SetOut(TextWriter.Synchronized(swLog))
@@ -62,6 +63,17 @@ Friend Module Harness
         bXmit_COM2 = False
         nTicks_20ms = 0
         swLog.GetStringBuilder.Clear()
+        tmrMessages?.Dispose()
+        tmrMessages = New Windows.Forms.Timer With {.Interval = 50, .Enabled = True}
+        AddHandler tmrMessages.Tick, AddressOf CloseMessages
+    End Sub
+
+    ' A message box would wait for a click that no test gives, so the fault it shows would hang
+    ' the test: it is closed at once.
+    Private Sub CloseMessages(sender As Object, e As EventArgs)
+        For Each f In Application.OpenForms.OfType(Of Form).Where(Function(x) Not TypeOf x Is MainPanel).ToArray
+            f.Close()
+        Next
     End Sub
 
     ''' <summary>Shows MainPanel connected to the stand-in and waits for the connection to open.</summary>
@@ -124,6 +136,17 @@ Friend Module Harness
     Friend Function Lit(sTitle As String) As Active
         Return listActive.Single(Function(a) listSimObjects(a.Index_SimObject).Title = sTitle)
     End Function
+
+    ''' <summary>Runs the action on a thread whose culture writes decimals with a comma.</summary>
+    Friend Sub InCommaCulture(action As Action)
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            action()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
 
     ''' <summary>A connection to the stand-in with no window, for the light rules.</summary>
     Friend Sub Connect()

@@ -56,4 +56,10 @@ Public Class PclRuleTests
         Tune("NAV1 Frequency", "111.0", 0)
         Assert.Equal(-1, ap.PCL_On)
     End Sub
+
+    <Fact>
+    Public Sub NavTrigger_MatchesWhereDecimalsAreWrittenWithAComma()
+        InCommaCulture(Sub() Tune("NAV1 Frequency", "110.5", 5))
+        Assert.Equal(5, ap.PCL_On)
+    End Sub
 End Class

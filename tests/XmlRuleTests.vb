@@ -80,4 +80,15 @@ Public Class XmlRuleTests
         Assert.Equal({"First", "Second"}, objs.Where(Function(so) so.Index_AP = iA).Select(Function(so) so.Title).OrderBy(Function(n) n))
         Assert.Equal(1 * D2R, listAirports(iA).Lat, 9)
     End Sub
+
+    <Fact>
+    Public Sub Files_MayOpenWithADeclarationHoldCommentsAndTakeDecimalPointsInAnyCulture()
+        Dim objs As List(Of SimObject) = Nothing
+        InCommaCulture(Sub() objs = Load("<?xml version=""1.0""?><!-- A -->" &
+                                         Airport("ident=""A"" lat=""1"" lon=""1""", "<!-- B --><OperatingHours Opens=""360"" />" &
+                                                 Obj("Lat=""1"" Lon=""1"" Alt=""1.5F""", "Type=""Ground_Approach"" SimTitle=""L""", "<PAPI_VASI Slope=""2.5"" />"))))
+        Assert.Equal(360, listAirports.Single.Opens)
+        Assert.Equal(1.5, objs(0).Alt_F, 9)
+        Assert.Equal(Math.Tan(2.5 * D2R), objs(0).Tan_GS, 9)
+    End Sub
 End Class
