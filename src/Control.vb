@@ -60,7 +60,7 @@ Friend Module Control
                                     nFlags = CInt(SeparationPlanes(simObj)) And nAircraft >> .SeqNum And 1
                                     nState = nFlags And CLng(bIsDusk)
                                 Case 5   ' ground approach
-                                    bVASI = .GSType <> "" AndAlso CInt(.GSType) = 4
+                                    bVASI = .GSType <> "" AndAlso CInt(.GSType) = enumGSType.T4HIGH_T2LOW
                                     ' And binds before Or. VASI updates when nMod Mod 6 = 0, and
                                     ' other ground approaches when nMod Mod 4 = 2.
                                     If bVASI And nApp_Runway = 0 Or Not bVASI And nMod Mod 4 = 2 Then
@@ -193,9 +193,9 @@ Friend Module Control
             ' PAPI gives flag 1 above Tan_GS_Hi, 2 between the limits and 4 below Tan_GS_Lo. VASI
             ' beyond either limit flips its bit on every update, because LastValue holds what
             ' ControlLights last sent.
-            If simobject.GSType <> "" AndAlso CInt(simobject.GSType) = 5 Then   ' PAPI
+            If simobject.GSType <> "" AndAlso CInt(simobject.GSType) = enumGSType.T4LOW_T2HIGH Then   ' PAPI
                 If Height > simobject.Tan_GS_Hi Then nWhites = 1 Else If Height > simobject.Tan_GS_Lo Then nWhites = 2 Else nWhites = 4
-            ElseIf simobject.GSType <> "" AndAlso CInt(simobject.GSType) = 4 Then   ' VASI
+            ElseIf simobject.GSType <> "" AndAlso CInt(simobject.GSType) = enumGSType.T4HIGH_T2LOW Then   ' VASI
                 ' At the edge of Tan_GS_Hi it toggles red-green heavily, this reduces that effect.  It could also be fixed with a hysteresis...
                 If Height > simobject.Tan_GS_Hi Then nWhites = CInt(active.LastValue) And 1 Xor 1 Else If Height > simobject.Tan_GS Then nWhites = 1 Else If Height > simobject.Tan_GS_Lo Then nWhites = 2 Else nWhites = CInt(active.LastValue) And 2 Xor 2
             Else

@@ -89,10 +89,10 @@ Module XML
                                     If xmla.Name.Equals("lat", StringComparison.OrdinalIgnoreCase) Then
                                         ' Multiplying by pi/180 converts degrees to radians, so
                                         ' 51.5 degrees becomes 0.8988 rad.
-                                        listAirports.Item(j).Lat = GetNumericPos(xmla.Value, False) * 0.017453292519943295
+                                        listAirports.Item(j).Lat = GetNumericPos(xmla.Value, False) * D2R
                                         blnLat = True
                                     ElseIf xmla.Name.Equals("lon", StringComparison.OrdinalIgnoreCase) Then
-                                        listAirports.Item(j).Lon = GetNumericPos(xmla.Value, False) * 0.017453292519943295
+                                        listAirports.Item(j).Lon = GetNumericPos(xmla.Value, False) * D2R
                                         blnLon = True
                                     ElseIf xmla.Name.Equals("alt", StringComparison.OrdinalIgnoreCase) Then
                                         ' The airport altitude is taken as metres and stored in
@@ -178,7 +178,7 @@ Module XML
                                             'Look for the Lat & Lon attributes within the Placement 1st level child nodes
                                             If xmla.Name.Equals("Lat", StringComparison.OrdinalIgnoreCase) Then
                                                 'Placement Lat attribute value stored against SimObject
-                                                objSimObject.Lat = GetNumericPos(xmla.Value, False) * 0.017453292519943295
+                                                objSimObject.Lat = GetNumericPos(xmla.Value, False) * D2R
                                                 'If airport Lat and Lon are unknown, adopt the first occurring value in the XML file, from placement in 1st SimObject.
                                                 If Not blnLat AndAlso Not listAirports.Item(j).PosnKnown Then
                                                     ' This falls back to the first SimObject placement
@@ -191,7 +191,7 @@ Module XML
                                                 End If
                                             ElseIf xmla.Name.Equals("Lon", StringComparison.OrdinalIgnoreCase) Then
                                                 'Placement Lon attribute value stored against SimObject
-                                                objSimObject.Lon = GetNumericPos(xmla.Value, False) * 0.017453292519943295
+                                                objSimObject.Lon = GetNumericPos(xmla.Value, False) * D2R
                                                 'If airport Lat and Lon are unknown, adopt the first occurring value in the XML file, from placement in 1st SimObject.
                                                 If Not blnLon AndAlso Not listAirports.Item(j).PosnKnown Then
                                                     listAirports.Item(j).Lon = objSimObject.Lon
@@ -214,7 +214,7 @@ Module XML
                                                 Double.TryParse(xmla.Value, Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands, Globalization.CultureInfo.InvariantCulture, objSimObject.Hdg)
                                                 ' A heading that fails to parse stays 0. Otherwise
                                                 ' it is converted from degrees to radians.
-                                                objSimObject.Hdg *= 0.017453292519943295
+                                                objSimObject.Hdg *= D2R
                                             End If
                                         Next
 
@@ -252,16 +252,16 @@ Module XML
 
                                                     If xmla.Name.Equals("Heading", StringComparison.OrdinalIgnoreCase) Then
                                                         Double.TryParse(xmla.Value, Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands, Globalization.CultureInfo.InvariantCulture, objSimObject.Facing)
-                                                        objSimObject.Facing *= 0.017453292519943295
+                                                        objSimObject.Facing *= D2R
                                                         ' This maps headings above 180 degrees into the
                                                         ' negative half. 270 degrees becomes 4.712 rad, then
                                                         ' -1.571 rad.
-                                                        If objSimObject.Facing > 3.141592653589793 Then objSimObject.Facing -= 6.283185307179586
+                                                        If objSimObject.Facing > Math.PI Then objSimObject.Facing -= 2 * Math.PI
 
                                                     ElseIf xmla.Name.Equals("Spread_H", StringComparison.OrdinalIgnoreCase) Then
                                                         Double.TryParse(xmla.Value, Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands, Globalization.CultureInfo.InvariantCulture, objSimObject.Spread_H)
                                                         ' Spread_H is stored in radians, like Facing.
-                                                        objSimObject.Spread_H *= 0.017453292519943295
+                                                        objSimObject.Spread_H *= D2R
 
                                                     ElseIf xmla.Name.Equals("Spread_V", StringComparison.OrdinalIgnoreCase) Then
                                                         Double.TryParse(xmla.Value, Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands, Globalization.CultureInfo.InvariantCulture, objSimObject.Spread_V)
