@@ -3,7 +3,7 @@ Imports LockheedMartin.Prepar3D.SimConnect
 Friend Module Control
     Friend Sub ControlLights(nMod As Integer)
 
-        Dim nState As Long, nFlags As Long, nTime As Integer, nEnd As Integer, nLight As Integer, nRunway_Light As Integer, nApp_Runway As Integer
+        Dim nState As Long, nFlags As Long, nTime As Integer, nEnd As Integer, nLight As Integer, nApp_Runway As Integer
         Dim bVASI As Boolean, bFlash As Boolean, bIsDusk As Boolean
         Dim nAircraft As Integer = 0, nPanel As Integer = 0
         Dim simObj As SimObject
@@ -11,8 +11,7 @@ Friend Module Control
         If sc Is Nothing Then Exit Sub
         Try
 
-            nRunway_Light = CInt(nMod Mod 4)
-            nApp_Runway = CInt(nMod Mod 6)
+            nApp_Runway = nMod Mod 6
             bIsDusk = True
 
             ' Mod binds before <<, so three adjacent bits are set starting at bit (ticks Mod 24),
@@ -69,7 +68,7 @@ Friend Module Control
                                     End If
                                 Case 8   ' Plane Spin (was Omni Flash)
                                     If nMod = 8 Or nMod = 32 Then   ' 2 pairs
-                                        nPanel = Fix(nMod \ 24 + 1)
+                                        nPanel = nMod \ 24 + 1
                                         nFlags = CInt(SeparationPlanes(simObj)) And nPanel
                                         nState = nFlags
                                     End If

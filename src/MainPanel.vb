@@ -692,7 +692,7 @@ Public Class MainPanel
 
             ' The request ID is Request_ID.SO plus the object index, so the assigned-ID and
             ' ground-info replies can be mapped back to listSimObjects.
-            sc.AICreateSimulatedObject(st.Title, initPos, CType(Int(Request_ID.SO) + iSO, Request_ID))
+            sc.AICreateSimulatedObject(st.Title, initPos, CType(Request_ID.SO + iSO, Request_ID))
         Catch exc As Exception
             ExMessage("", "Exception in ""Create SimObject""", exc.Message, True)
         End Try
@@ -734,7 +734,7 @@ Public Class MainPanel
     End Sub
 
     Private Sub GetARPElev(iAP As Integer)
-        sc.RequestGroundInfo(CType(Int(Request_ID.AP) + iAP, Request_ID), listAirports(iAP).Lat, listAirports(iAP).Lon, -1000, listAirports(iAP).Lat, listAirports(iAP).Lon, 100000, 1, 1, SIMCONNECT_GROUND_INFO_LATLON_FORMAT.RADIANS, SIMCONNECT_GROUND_INFO_ALT_FORMAT.FEET, SIMCONNECT_GROUND_INFO_SOURCE_FLAG.TERRAIN)
+        sc.RequestGroundInfo(CType(Request_ID.AP + iAP, Request_ID), listAirports(iAP).Lat, listAirports(iAP).Lon, -1000, listAirports(iAP).Lat, listAirports(iAP).Lon, 100000, 1, 1, SIMCONNECT_GROUND_INFO_LATLON_FORMAT.RADIANS, SIMCONNECT_GROUND_INFO_ALT_FORMAT.FEET, SIMCONNECT_GROUND_INFO_SOURCE_FLAG.TERRAIN)
     End Sub
     Private Sub GetGroundInfo()
         If listGroundInfo.Count > 0 Then
@@ -743,7 +743,7 @@ Public Class MainPanel
 
             ' Objects that are no longer active are dropped from the queue without a request.
             If listSimObjects(iSO).Active Then
-                sc.RequestGroundInfo(CType(Int(Request_ID.SO) + iSO, Request_ID), listSimObjects(iSO).Lat, listSimObjects(iSO).Lon, -1000, listSimObjects(iSO).Lat, listSimObjects(iSO).Lon, 100000, 1, 1, SIMCONNECT_GROUND_INFO_LATLON_FORMAT.RADIANS, SIMCONNECT_GROUND_INFO_ALT_FORMAT.FEET, SIMCONNECT_GROUND_INFO_SOURCE_FLAG.TERRAIN)
+                sc.RequestGroundInfo(CType(Request_ID.SO + iSO, Request_ID), listSimObjects(iSO).Lat, listSimObjects(iSO).Lon, -1000, listSimObjects(iSO).Lat, listSimObjects(iSO).Lon, 100000, 1, 1, SIMCONNECT_GROUND_INFO_LATLON_FORMAT.RADIANS, SIMCONNECT_GROUND_INFO_ALT_FORMAT.FEET, SIMCONNECT_GROUND_INFO_SOURCE_FLAG.TERRAIN)
             End If
         End If
     End Sub
@@ -819,12 +819,11 @@ Public Class MainPanel
         st.ID = 0
 
         sc.SetDataOnSimObject(Struct_ID.Flags, SA.ID, SIMCONNECT_DATA_SET_FLAG.DEFAULT, 0L)
-        Dim ID As UInteger = SA.ID
 
         listActive.RemoveAt(iActive)
         ' Removal is deferred. ProcessRemoveList sends one AIRemoveObject at a time, and the next
         ' one goes out on the ObjectRemoved event or on a later tick.
-        listRemove_ID.Add(ID)
+        listRemove_ID.Add(SA.ID)
     End Sub
     Private Sub ProcessRemoveList()
         Try
@@ -840,7 +839,7 @@ Public Class MainPanel
         End Try
     End Sub
     Private Sub sc_OnRecvEventObjectAddRemove(ByVal sender As SimConnect, ByVal data As SIMCONNECT_RECV_EVENT_OBJECT_ADDREMOVE)
-        If CType(data, SIMCONNECT_RECV_EVENT_BASE).uEventID = Event_ID.SimobjectRemoved Then ProcessRemoveList()
+        If data.uEventID = Event_ID.SimobjectRemoved Then ProcessRemoveList()
     End Sub
 #End Region
 
