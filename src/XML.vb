@@ -43,7 +43,7 @@ Module XML
                         xmlNode = xmlDocument.DocumentElement.FirstChild
                         ' j stays -1 when the first element under AFLT is not Airport or has no
                         ' ident. The airport and SimObject steps are then skipped, and the message
-                        ' at 286 is shown.
+                        ' at the end of this file's steps is shown.
                         j = -1
 
                         ' Airport, OperatingHours and PCL are matched case-sensitively, unlike the
